@@ -125,7 +125,6 @@ Public Class Encriptacion
         Try
             Des = SetEnc()
             ct = Des.CreateDecryptor(Convert.FromBase64String(clave), Convert.FromBase64String(IV))
-            Resultado = Convert.ToBase64String(Des.Key)
             arrEncrypted = Convert.FromBase64String(Value)
             MemoryStream = New MemoryStream()
             cryptoStream = New CryptoStream(MemoryStream, ct, CryptoStreamMode.Write)
