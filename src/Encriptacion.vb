@@ -39,6 +39,7 @@ Public Class Encriptacion
                 strValor = strValorOmision
             End If
             objReg = Nothing
+            If Not objKey Is Nothing Then objKey.Close()
             objKey = Nothing
         End Try
         Return strValor
@@ -109,13 +110,13 @@ Public Class Encriptacion
         strPrivateKey = getValorRegistro(strRegKey, strRegValue, "", strError)
         strPrivateVector = getValorRegistro(strRegKey, strRegIV, "", strError)
         strError = ""
-        strDecriptedValue = DecryptString(strCadena, strPrivateKey, strPrivateVector)
+        strDecriptedValue = DecryptString(strCadena, strPrivateKey, strPrivateVector, strError)
 
         Return strDecriptedValue
     End Function
 
 
-    Private Function DecryptString(ByVal Value As String, ByVal clave As String, ByVal IV As String) As String
+    Private Function DecryptString(ByVal Value As String, ByVal clave As String, ByVal IV As String, ByRef strError As String) As String
         Dim arrEncrypted() As Byte
         Dim Des As SymmetricAlgorithm
         Dim cryptoStream As CryptoStream
@@ -133,7 +134,7 @@ Public Class Encriptacion
             cryptoStream.Close()
             Resultado = Encoding.UTF8.GetString(MemoryStream.ToArray())
         Catch ex As Exception
-
+            strError = ex.Message
         Finally
             MemoryStream = Nothing
             cryptoStream = Nothing

@@ -43,6 +43,7 @@ Public Class EncriptacionTests
     Public Sub NoDevuelveTextoCuandoNoSePuedeDescifrar()
         Dim strError As String = ""
         Assert.True(String.IsNullOrEmpty(objEnc.getCadenaDesencriptada("xyz!", Encriptacion.Llave.PUBLICA, strError)))
+        Assert.NotEqual("", strError)
     End Sub
 
     <Fact>
